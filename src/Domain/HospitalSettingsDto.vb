@@ -1,0 +1,8 @@
+Namespace Cylaza.Mediware.CAS.Domain
+    ''' <summary>The hospital's FTP store for patient documents.</summary>
+    Public Class HospitalSettingsDto
+        Public Property FtpImagePath As String
+        Public Property FtpUserName As String
+        Public Property FtpPassword As String
+    End Class
+End Namespace
