@@ -4,8 +4,8 @@ Namespace Cylaza.Mediware.CAS.Core
     Public Class InsuranceBLL
         Private ReadOnly _db As New ClassDbFunctions
 
-        ''' <summary>The bill rows of a batch. Columns by position (the page reads them so once it
-        ''' has put SLNO at 0): 3 the bill no, 29 the TPA's name.</summary>
+        ''' <summary>The bill rows of a batch. The page reads two columns by position, after it has put
+        ''' SLNO in front: the bill no (3 here, 4 there) and the TPA's name (29 here, 30 there).</summary>
         Private Const BillsSql As String =
             "SELECT B.INC_IPNO AS IPNO, B.INC_PTNO AS PTNO, B.INC_PATIENTNAME AS PATIENTNAME, B.INC_BILLNO AS OPNO," &
             " TO_CHAR(B.IND_BILLDATE, 'DD/MM/YYYY') AS OPDATE, B.INC_POCODE AS POCODE, C.CUC_NAME AS Customer," &
