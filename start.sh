@@ -21,7 +21,7 @@ dotnet build src/App.vbproj -nologo -v q
 for f in "$VAR"/*.pid; do [ -f "$f" ] && kill "$(cat "$f")" 2>/dev/null || true; done
 [ -f "$VAR/nginx/nginx.pid" ] && kill "$(cat "$VAR/nginx/nginx.pid")" 2>/dev/null || true
 sleep 1
-mkdir -p "$VAR/nginx/tmp" "$VAR/ftp/PatientDocs/0000000000"
+mkdir -p "$VAR/nginx/tmp" "$VAR/ftp"
 
 # PostgreSQL: role and database cas, the schema, and the hospital's row pointed at the stand-ins
 service postgresql start >/dev/null
@@ -42,7 +42,7 @@ ON CONFLICT (HOC_CODE) DO UPDATE SET HOC_WEB_IMAGEPATH = EXCLUDED.HOC_WEB_IMAGEP
 SQL
 
 # the hospital's FTP store and mail server (stand-ins)
-setsid /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -w -d "$VAR/ftp" -u claims -P claims >"$VAR/ftp.log" 2>&1 &
+setsid /usr/bin/python3 stubs/ftpstore.py "$VAR/ftp" >"$VAR/ftp.log" 2>&1 &
 echo $! >"$VAR/ftp.pid"
 setsid /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$VAR/mail" >"$VAR/smtp.log" 2>&1 &
 echo $! >"$VAR/smtp.pid"

@@ -31,7 +31,10 @@ Public Class MailTests
     <Fact>
     Public Sub BatchWithoutTpaIsMailedToItsInsurer()
         Dim insurer As String = $"ins{Guid.NewGuid():N}@test.example"
+        Dim branch As String = $"branch{Guid.NewGuid():N}@test.example"
         MakeCompany("TI6", "I", "Other Insurance", insurer)
+        MakeCompany("TI9", "I", "Other Insurance", branch)
+        Sql("UPDATE INS_COMPANY SET INC_ADD1 = '2 Lake Road' WHERE INC_CODE = 'TI9';")
         MakeBatch(9501, "'TI6'", "NULL", "NULL")
 
         SaveByMail(PageUrl & "9501", Nothing)
@@ -40,6 +43,8 @@ Public Class MailTests
         Assert.Contains("To,<br />Other Insurance<br/>1 Park Street", mail)
         Assert.Contains(">B9501B</td>", mail)
         Assert.DoesNotContain("filename=claim", mail)
+        ' an insurer of the same name gets a mail of its own
+        Assert.Contains("To,<br />Other Insurance<br/>2 Lake Road", Assert.Single(MailsTo(branch)))
     End Sub
 
     <Fact>
@@ -66,5 +71,11 @@ Public Class MailTests
         Assert.Contains("ShowSuccess();", SaveByMail(PageUrl & "9503", Nothing).Html)
 
         Assert.Empty(MailsTo(tpa))
+        ' a customer without a mail address
+        Sql("INSERT INTO CU_CUSTOMER (CUC_CODE, CUC_HOCODE, CUC_NAME, CUC_ADD1) VALUES ('TC9', 'HO1', 'Quiet Ltd', '3 Dock Road') ON CONFLICT DO NOTHING;")
+        MakeBatch(9504, "NULL", "NULL", "'TC9'")
+        Dim page As FormPage = SaveByMail(PageUrl & "9504&custcode=TC9", Nothing)
+        Assert.Contains("ShowSuccess();", page.Html)
+        Assert.DoesNotContain("ShowError('", page.Html)
     End Sub
 End Class

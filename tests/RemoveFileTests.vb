@@ -1,8 +1,8 @@
 Public Class RemoveFileTests
-    ''' <summary>Calls the page method as ASP.NET Ajax does; what it answers.</summary>
-    Private Shared Function Remove(ByVal divId As String, ByVal path As String) As String
+    ''' <summary>Calls the page method as ASP.NET Ajax does, signed in unless told not to; what it answers.</summary>
+    Private Shared Function Remove(ByVal divId As String, ByVal path As String, Optional ByVal signedIn As Boolean = True) As String
         Dim json As String = $"{{""paramData"":{{""divId"":""{divId}"",""path"":""{path.Replace("\", "\\")}""}}}}"
-        Using response As HttpResponseMessage = Browser().PostAsync("/Insurance/batchdetailsview.aspx/btnRemovAFileSatus",
+        Using response As HttpResponseMessage = Browser(signedIn).PostAsync("/Insurance/batchdetailsview.aspx/btnRemovAFileSatus",
                                                                      New StringContent(json, Encoding.UTF8, "application/json")).Result
             Return response.Content.ReadAsStringAsync().Result
         End Using
@@ -15,6 +15,8 @@ Public Class RemoveFileTests
         File.WriteAllText(first, "claim")
         File.WriteAllText(second, "claim")
 
+        Remove("A", "Uploads/" & IO.Path.GetFileName(first), signedIn:=False)
+        Assert.True(File.Exists(first))
         Assert.Equal("{""d"":""rmvStatA""}", Remove("A", "http://localhost:8080/Uploads/" & IO.Path.GetFileName(first)))
         Assert.Equal("{""d"":""rmvStatC""}", Remove("C", "Uploads/" & IO.Path.GetFileName(second)))
 

@@ -24,6 +24,20 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub UploadMakesThePatientFoldersThatTheStoreLacks()
+        Dim patientDocs As String = Path.Combine(Root, "var", "ftp", "PatientDocs")
+        If Directory.Exists(patientDocs) Then Directory.Delete(patientDocs, True)
+        MakeBatch(9302, "NULL", "NULL", "NULL")
+        Dim name As String = $"claim{Guid.NewGuid():N}.pdf"
+        Dim client As HttpClient = Browser()
+
+        Dim page As FormPage = FormPage.Open(client, PageUrl & "9302").Post(client, PageUrl & "9302", TempFile(name, "%PDF-1.4 claim 9302"), "btn_upload=Upload")
+
+        Assert.Contains("ShowError('Warning','File Uploaded.')", page.Html)
+        Assert.Equal("%PDF-1.4 claim 9302", File.ReadAllText(Path.Combine(_store, name)))
+    End Sub
+
+    <Fact>
     Public Sub RefusesNoFileAndFilesThatAreNoPdf()
         MakeBatch(9301, "NULL", "NULL", "NULL")
         Dim client As HttpClient = Browser()

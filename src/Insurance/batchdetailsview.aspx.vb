@@ -293,7 +293,7 @@ Public Class PF_PatientFeedBackEntry
         End Try
     End Function
 
-    <System.Web.Services.WebMethod()> _
+    <System.Web.Services.WebMethod(EnableSession:=True)> _
     Public Shared Function btnRemovAFileSatus(ByVal paramData As Dictionary(Of String, String)) As String
 
         Dim values() As String
@@ -310,6 +310,7 @@ Public Class PF_PatientFeedBackEntry
             Dim curDir As String = Directory.GetCurrentDirectory()
 
             Dim objGen As New GenFunction
+            objGen.CheckSession()
             If str = "A" Then
                 str = "rmvStatA"
 
@@ -526,9 +527,9 @@ Public Class PF_PatientFeedBackEntry
                                             If dt.Rows(j)("PHNO").ToString <> "" Then
                                                 address = address + "<br/>" + dt.Rows(j)("PHNO").ToString
                                             End If
-                                            MailBody1 = Replace(MailBody1, "[Address]", address)
+                                            message1 = New System.Net.Mail.MailMessage With {.Subject = message1.Subject, .IsBodyHtml = True}
 
-                                            message1.Body = MailBody1
+                                            message1.Body = Replace(MailBody1, "[Address]", address)
                                             message1.From = New System.Net.Mail.MailAddress(pd.flashmail)
                                             message1.To.Add(dt.Rows(j)("EMAILID").ToString())
                                             If dt.Rows(j)("EMAILREQ").ToString = "N" Then
@@ -572,6 +573,8 @@ Public Class PF_PatientFeedBackEntry
 
                                             mailclnt.Port = pd.smtpport
                                             mailclnt.Send(message1)
+                                            message1.Dispose()
+                                            mailclnt.Dispose()
                                         Else
                                             message1.Dispose()
                                         End If
@@ -591,8 +594,8 @@ Public Class PF_PatientFeedBackEntry
                                             If dt.Rows(k)("PHNO").ToString <> "" Then
                                                 address = address + "<br/>" + dt.Rows(k)("PHNO").ToString
                                             End If
-                                            MailBody = Replace(MailBody, "[Address]", address)
-                                            message.Body = MailBody
+                                            message = New System.Net.Mail.MailMessage With {.Subject = message.Subject, .IsBodyHtml = True}
+                                            message.Body = Replace(MailBody, "[Address]", address)
 
                                             message.From = New System.Net.Mail.MailAddress(pd.flashmail)
                                             message.To.Add(dt.Rows(k)("EMAILID").ToString())
@@ -636,6 +639,8 @@ Public Class PF_PatientFeedBackEntry
 
                                                 mailclnt.Port = pd.smtpport
                                                 mailclnt.Send(message)
+                                                message.Dispose()
+                                                mailclnt.Dispose()
                                             End If
 
                                         Else
@@ -663,10 +668,10 @@ Public Class PF_PatientFeedBackEntry
                                             message.Body = MailBody
 
                                             message.From = New System.Net.Mail.MailAddress(pd.flashmail)
-                                            message.To.Add(dt.Rows(l)("CUC_EMAIL").ToString())
                                             If dt.Rows(l)("CUC_EMAIL").ToString = "" Then
                                                 message.Dispose()
                                             Else
+                                                message.To.Add(dt.Rows(l)("CUC_EMAIL").ToString())
 
                                                 'Attachment of logo
                                                 Dim filpath As String
@@ -704,6 +709,8 @@ Public Class PF_PatientFeedBackEntry
 
                                                 mailclnt.Port = pd.smtpport
                                                 mailclnt.Send(message)
+                                                message.Dispose()
+                                                mailclnt.Dispose()
                                             End If
 
                                         Else
@@ -716,7 +723,9 @@ Public Class PF_PatientFeedBackEntry
 
                         Next
                     Catch ex As Exception
+                        objGen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
                         RunScript("ShowError('" & HttpUtility.JavaScriptStringEncode(ex.Message) & "');")
+                        Exit Sub
                     End Try
                 End If
                 RunScript("ShowSuccess();$('#btnDialogClose').click(); window.parent.$('.Search').click();")
@@ -801,7 +810,7 @@ Public Class PF_PatientFeedBackEntry
                     End If
 
 
-                    If FileUpload(txt_fileupload.FileName, folderRootPath, folderPath, PatDocFolder & dbPathvalueSplit(1).Trim() & "/") Then
+                    If FileUpload(txt_fileupload.FileName, folderRootPath, folderPath, PatDocFolder & dbPathvalueSplit(0).Trim() & "/") Then
                         RunScript("ShowError('Warning','File Uploaded.');")
                     ElseIf Not txt_fileupload.FileName = "" Then
                     End If
@@ -873,14 +882,16 @@ Public Class PF_PatientFeedBackEntry
 
 
                     request.ContentLength = bFileData.Length
-                    Dim Writer As System.IO.Stream = request.GetRequestStream()
+                    Using Writer As System.IO.Stream = request.GetRequestStream()
 
-                    'write file to FTP server
-                    Writer.Write(bFileData, 0, bFileData.Length)
-                    Writer.Close()
+                        'write file to FTP server
+                        Writer.Write(bFileData, 0, bFileData.Length)
+                        Writer.Close()
+                    End Using
 
 
                     Dim response As System.Net.FtpWebResponse = DirectCast(request.GetResponse, FtpWebResponse)
+                    response.Close()
 
                 Catch webex As WebException
                     Dim response As System.Net.FtpWebResponse = DirectCast(webex.Response, FtpWebResponse)
@@ -941,12 +952,12 @@ Public Class PF_PatientFeedBackEntry
             If response.StatusCode = FtpStatusCode.ActionNotTakenFileUnavailable Then
                 If InStr(response.StatusDescription, "The system cannot find the path specified") > 0 Then
 
-                    If FolderCreate(patientfolder, userName, pass, ftpPath, patientfolder) Then
+                    If patientfolder <> "" AndAlso FolderCreate(patientfolder, userName, pass, ftpPath, patientfolder.Substring(0, patientfolder.TrimEnd("/"c).LastIndexOf("/") + 1)) Then
                         If FolderCreate(folder_name, userName, pass, ftpPath, patientfolder) Then
                             Return True
                         End If
                     Else
-                        Return True
+                        Return False
                     End If
 
                 Else
@@ -956,6 +967,7 @@ Public Class PF_PatientFeedBackEntry
             response.Close()
             Dim objGen As New GenFunction
             objGen.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & webex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, webex, "", "")
+            Return False
         End Try
         Return True
     End Function
