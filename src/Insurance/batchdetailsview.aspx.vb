@@ -88,8 +88,8 @@ Public Class PF_PatientFeedBackEntry
             Dim objBLL As New InsuranceBLL
             objGen.CheckSession()
             Dim funCode As String = ""
-            Dim strOpIPNo As String
-            strOpIPNo = Request("BatchNo")
+            Dim strBatchNo As String
+            strBatchNo = Request("BatchNo")
             Dim dt As New DataTable
             Dim mfDate As DateTime = DateTime.Now
 
@@ -100,7 +100,7 @@ Public Class PF_PatientFeedBackEntry
                 'load the details of batch
                 Dim datemodeval As Object = Session("datemodeval")
 
-                dt = _insBll.GetBatchDetails(mfDate, mfDate, "", "", "", "NoFilter", " AND INS_ECLAIMSUB.INN_SUBNO='" & Replace(strOpIPNo, "'", "''") & "' ", "")
+                dt = _insBll.GetBatchDetails(mfDate, mfDate, "", "", "", "NoFilter", " AND INS_ECLAIMSUB.INN_SUBNO='" & Replace(strBatchNo, "'", "''") & "' ", "")
                 If dt.Rows.Count > 0 Then
                     txtBatchNo.Value = dt.Rows(0).Item("INN_SUBNO").ToString()
                     txtFromDate.Value = dt.Rows(0).Item("IND_SUBFROM").ToString()
@@ -220,14 +220,14 @@ Public Class PF_PatientFeedBackEntry
     Public Function FillGrid() As Boolean
         Dim funCode As String = ""
         Dim dt As New DataTable
-        Dim strHocode As String
+        Dim strBatchNo As String
         Dim CustCode As String
         Try
 
             CustCode = Request("custcode")
             hdn_custcode.Value = Request("custcode")
 
-            strHocode = Request("BatchNo")
+            strBatchNo = Request("BatchNo")
 
             If Not CustCode = "" Then
                 _dt = _insBll.GetCust_PendingClaims(Session("HoCode"), CustCode, Nothing, Nothing, "", "", "", True, True, True, True, "BP", "", Request("BatchNo"), "")
@@ -795,11 +795,11 @@ Public Class PF_PatientFeedBackEntry
                     'match uploaded file type with the configured document file types
                     Me.ViewState("sFileTypes") = ConfigurationManager.AppSettings("DocumentFileTypes")
                     Dim sFileTypes As String() = Me.ViewState("sFileTypes").ToString().Split(",")
-                    Dim sTempFlieType = From type In sFileTypes
+                    Dim sTempFileType = From type In sFileTypes
                                         Where type.Trim() = Src.Substring(Src.LastIndexOf(".") + 1).Trim() And Not type = ""
                                         Select type
 
-                    If sTempFlieType.FirstOrDefault = "" Then
+                    If sTempFileType.FirstOrDefault = "" Then
                         RunScript("ShowError('Warning','Uploaded file type is not allowed');")
                         Exit Sub
                     End If
