@@ -242,7 +242,7 @@ Public Class PF_PatientFeedBackEntry
                 Dim resub_cnt As String
 
                 Dim dtn As DataTable
-                For i As Integer = 0 To _dt.Rows.Count - 1 Step 1
+                For i As Integer = 0 To _dt.Rows.Count - 1
                     _dt.Rows(i)("SLNO") = i + 1
                     resub_cnt = _dt.Rows(i)(4)
                     Session("TPAName") = _dt.Rows(i)(30)
@@ -299,10 +299,8 @@ Public Class PF_PatientFeedBackEntry
         Dim values() As String
         Dim strFilename As String
         Dim str As String = paramData.Item("divId")
-        Dim str1 As String = paramData.Item("path")
-        values = str1.Split("/")
-        Dim count As Integer = values.Length
-        strFilename = values(count - 1)
+        values = paramData.Item("path").Split("/")
+        strFilename = values(values.Length - 1)
 
         Try
             Dim _insBll As New InsuranceBLL
@@ -430,10 +428,8 @@ Public Class PF_PatientFeedBackEntry
             If imgpath1 <> "" Or imgpath1 <> Nothing Then
                 Dim values() As String
                 Dim strFilename1 As String
-                Dim str1 As String = imgpath1
-                values = str1.Split("\")
-                Dim count As Integer = values.Length
-                strFilename1 = values(count - 1)
+                values = imgpath1.Split("\")
+                strFilename1 = values(values.Length - 1)
                 insdto.Filename = strFilename1
             Else
 
@@ -545,11 +541,8 @@ Public Class PF_PatientFeedBackEntry
                                             att.ContentId = "HospitalLogo.png"
 
                                             message1.Attachments.Add(att)
-                                            Dim path As String
-
                                             If imgpath1 <> Nothing Then
-                                                path = imgpath1
-                                                Dim location As New Uri(path)
+                                                Dim location As New Uri(imgpath1)
                                                 Dim filepath1 As String = location.LocalPath
                                                 Dim att1 As System.Net.Mail.Attachment
                                                 att1 = New System.Net.Mail.Attachment(filepath1)
@@ -611,11 +604,8 @@ Public Class PF_PatientFeedBackEntry
                                                 att.ContentId = "HospitalLogo.png"
 
                                                 message.Attachments.Add(att)
-                                                Dim path As String
-
                                                 If imgpath1 <> Nothing Then
-                                                    path = imgpath1
-                                                    Dim location As New Uri(path)
+                                                    Dim location As New Uri(imgpath1)
                                                     Dim filepath1 As String = location.LocalPath
                                                     Dim att1 As System.Net.Mail.Attachment
                                                     att1 = New System.Net.Mail.Attachment(filepath1)
@@ -681,11 +671,8 @@ Public Class PF_PatientFeedBackEntry
                                                 att.ContentId = "HospitalLogo.png"
 
                                                 message.Attachments.Add(att)
-                                                Dim path As String
-
                                                 If imgpath1 <> Nothing Then
-                                                    path = imgpath1
-                                                    Dim location As New Uri(path)
+                                                    Dim location As New Uri(imgpath1)
                                                     Dim filepath1 As String = location.LocalPath
                                                     Dim att1 As System.Net.Mail.Attachment
                                                     att1 = New System.Net.Mail.Attachment(filepath1)
@@ -784,10 +771,8 @@ Public Class PF_PatientFeedBackEntry
 
                     Src = txt_fileupload.FileName
                     hdnClaimFile.Value = txt_fileupload.FileName
-                    Dim sTestString As String
-                    sTestString = Src
-                    If sTestString.Contains(" ") Or sTestString.Contains("_") Then
-                        Src = sTestString.Replace(" ", "")
+                    If Src.Contains(" ") Or Src.Contains("_") Then
+                        Src = Src.Replace(" ", "")
                     End If
                     ViewState("filename") = Src
                     lblClaim.Value = Src
